@@ -1499,7 +1499,7 @@ Public Class ADSIEditor
                                             AttributeEntry.CommitChanges()
                                             SchemaRoot.Properties("schemaUpdateNow").Value = 1
                                             SchemaRoot.CommitChanges()
-                                            AD_Class = SchemaRoot
+                                            AD_Class = AttributeEntry
                                         End If
                                     End If
                                 End If
