@@ -1,6 +1,8 @@
 Imports ADSIEdit
 Imports Xunit
 Public Class CertificateTests
+    Inherits Fresh
+
     'The test CAs go into Mono's trusted store and the first CA's CRL into its CA store, as certmgr puts them.
     Shared Sub New()
         For Each Args As String In {"-add -c Trust certs/ca.cer", "-add -c Trust certs/ca2.cer", "-add -crl CA certs/ca.crl"}
