@@ -33,12 +33,13 @@ Public Module Crypto
         On Error Resume Next
         Dim retval As String = ""
         Dim aesAlg As Aes = Aes.Create()
-        Dim mac As New HMACSHA256(KeyBytes(Key))
+        Dim KeyHash() As Byte = KeyBytes(Key)
+        Dim mac As New HMACSHA256(KeyHash)
         Dim all() As Byte = Convert.FromBase64String(CipherText)
         Dim ivAndCipher() As Byte = all.Take(all.Length - 32).ToArray()
         If Err.Number = 0 And all.Length >= 64 Then
             If mac.ComputeHash(ivAndCipher).SequenceEqual(all.Skip(all.Length - 32)) Then
-                aesAlg.Key = KeyBytes(Key)
+                aesAlg.Key = KeyHash
                 aesAlg.IV = ivAndCipher.Take(16).ToArray()
                 retval = Encoding.UTF8.GetString(aesAlg.CreateDecryptor().TransformFinalBlock(ivAndCipher, 16, ivAndCipher.Length - 16))
             End If
