@@ -839,7 +839,6 @@ Public Class ADSIEditor
                         End If
                     Else
                         If SofttokenJustCreated Then
-                            ChangePermsEveryone(SoftTokenOld)
                             SofttokenJustCreated = False
                         End If
                         TokenEntry = SoftTokenOld.Children.Add("CN=" & TokenID, TokenClass)
@@ -855,7 +854,6 @@ Public Class ADSIEditor
                             TokenEntry.CommitChanges()
                             SoftTokenOld.CommitChanges()
                         End If
-                        ChangePermsEveryone(TokenEntry)
                         uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
                         uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart
 
@@ -1114,8 +1112,6 @@ Public Class ADSIEditor
                 SoftToken.InvokeSet("adminDescription", "Selravio Soft Token Store")
                 SoftToken.InvokeSet("adminDisplayName", "Selravio Soft Token Store")
                 SoftToken.CommitChanges()
-                ChangePermsEveryone(SoftToken)
-                ChangePermsEveryone(SoftToken)
                 SofttokenJustCreated = True
                 retval = SoftToken
                 SoftToken.Close()

@@ -52,6 +52,8 @@ Public Class DirectoryTests
         Assert.Equal(New Byte() {1, 2, 3}, Reader.SoftToken("TOKEN1"))
         Assert.True(Editor.LastSaveUSN > 0)
         Assert.Equal(Editor.LastSaveUSN, Reader.LastLoadUSN)
+        Assert.False(OpenToEveryone("LDAP://localhost/OU=SoftToken,DC=SelravioPartition,DC=example,DC=test"))
+        Assert.False(OpenToEveryone("LDAP://localhost/CN=TOKEN1,OU=SoftToken,DC=SelravioPartition,DC=example,DC=test"))
 
         Dim FirstUsn As ULong = Editor.LastSaveUSN
         Editor.SoftToken("TOKEN1") = {1, 2, 3}
@@ -110,10 +112,15 @@ Public Class DirectoryTests
     Public Sub ObjectIsOpenedToEveryone()
         Editor.CreateApplicationPartition()
         Editor.ChangePermsEveryone(New DirectoryEntry(Partition))
-        Dim Everyone As IdentityReference = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing).Translate(GetType(NTAccount))
-        Dim Security As ActiveDirectorySecurity = New DirectoryEntry(Partition).ObjectSecurity
-        Assert.True(Security.RemoveAccessRule(New ActiveDirectoryAccessRule(Everyone, ActiveDirectoryRights.GenericAll, AccessControlType.Allow, ActiveDirectorySecurityInheritance.All)))
+        Assert.True(OpenToEveryone(Partition))
     End Sub
+
+    'Whether the entry's security holds an Allow GenericAll rule for Everyone.
+    Private Function OpenToEveryone(ByVal Path As String) As Boolean
+        Dim Everyone As IdentityReference = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing).Translate(GetType(NTAccount))
+        Dim Security As ActiveDirectorySecurity = New DirectoryEntry(Path).ObjectSecurity
+        Return Security.RemoveAccessRule(New ActiveDirectoryAccessRule(Everyone, ActiveDirectoryRights.GenericAll, AccessControlType.Allow, ActiveDirectorySecurityInheritance.All))
+    End Function
 
     <Fact>
     Public Sub ConfigurationContainerIsCreatedAndFoundAfter()
