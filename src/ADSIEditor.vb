@@ -1146,7 +1146,7 @@ Public Class ADSIEditor
             On Error Resume Next
             Dim retval As DirectoryServices.DirectoryEntry
             Dim retBecause As DirectoryServices.DirectoryEntry = Nothing
-            Dim ADSPAth As String = DCADsPath
+            Dim ADSPAth As String = ""
             Dim AdPartName As String = ""
 
             If Trim(PartitionPath) = "" Then
@@ -1189,7 +1189,7 @@ Public Class ADSIEditor
                     End If
                 End If
                 If Trim(ADSPAth) = "" And Not _ADServer = "" And _defaultNamingContext Then
-                    ADSPAth = "LDAP://" & _ADServer & "/" & PartitionPath & "," & _defaultNamingContext
+                    ADSPAth = Left(DCADsPath, InStrRev(DCADsPath, "/")) & PartitionPath & "," & Mid(DCADsPath, InStrRev(DCADsPath, "/") + 1)
                 End If
                 If Trim(ADUsername) = "" Or Trim(ADPassword) = "" Then
                     If (Not Trim(_user) = "") And (Not Trim(_pass) = "") Then

@@ -29,6 +29,9 @@ Public Class DirectoryTests
         Assert.True(Editor.CreateApplicationPartition())
         Assert.Equal("DC=SelravioPartition", Editor.SelravioPartition().Name)
         Assert.Equal(Usn, Editor.SelravioPartition().InvokeGet("uSNChanged").LowPart)
+        'A domain path given by the caller names the domain that holds the partition.
+        Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\Software\Selravio\AD", "ADServer", "dc2.example.test")
+        Assert.Equal("DC=SelravioPartition", New ADSIEditor().SelravioPartition("LDAP://localhost/DC=example,DC=test").Name)
     End Sub
 
     <Fact>
