@@ -388,7 +388,7 @@ Public Class ADSIEditor
             Dim retval As String = ""
             ReDim b1(-1)
             b1 = SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
-            retval = System.Text.Encoding.ASCII.GetString(b1)
+            retval = System.Text.Encoding.UTF8.GetString(b1)
             Return retval
         End Get
         Set(ByVal value As String)
@@ -427,7 +427,7 @@ Public Class ADSIEditor
             End If
             Err.Clear()
             LastSaveUSN = 0
-            b1 = System.Text.Encoding.ASCII.GetBytes(LoadedStr)
+            b1 = System.Text.Encoding.UTF8.GetBytes(LoadedStr)
             SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, Description) = b1
             If Not LastSaveUSN = 0 Then
                 If Right(LCase(value), 4) = ".ini" Then
