@@ -536,7 +536,7 @@ Public Class ADSIEditor
                     Else
                         Err.Clear()
                         uSN = SoftToken.InvokeGet("uSNChanged").HighPart
-                        uSNLow = SoftToken.InvokeGet("uSNChanged").LowPart
+                        uSNLow = SoftToken.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
                         retval = (uSN * (2 ^ 32)) + uSNLow
                         If Err.Number = 0 Then
                             SoftToken_uSN_Changed = retval
@@ -545,7 +545,7 @@ Public Class ADSIEditor
                 Else
                     Err.Clear()
                     uSN = SoftToken.InvokeGet("uSNChanged").HighPart
-                    uSNLow = SoftToken.InvokeGet("uSNChanged").LowPart
+                    uSNLow = SoftToken.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
                     retval = (uSN * (2 ^ 32)) + uSNLow
                     If Err.Number = 0 Then
                         SoftToken_uSN_Changed = retval
@@ -719,7 +719,7 @@ Public Class ADSIEditor
                         If Err.Number = 0 Then
                             LoadedBytes = bytes
                             uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
-                            uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart
+                            uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
                             LoadUSN = (uSN * (2 ^ 32)) + uSNLow
                             LastLoadUSN = LoadUSN
                         End If
@@ -731,7 +731,7 @@ Public Class ADSIEditor
                         LoadedBytes = bytes
 
                         uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
-                        uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart
+                        uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
                         LoadUSN = (uSN * (2 ^ 32)) + uSNLow
                         LastLoadUSN = LoadUSN
                     End If
@@ -855,7 +855,7 @@ Public Class ADSIEditor
                             SoftTokenOld.CommitChanges()
                         End If
                         uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
-                        uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart
+                        uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
 
                         SaveUSN = (uSN * (2 ^ 32)) + uSNLow
                         LastSaveUSN = SaveUSN
@@ -869,7 +869,7 @@ Public Class ADSIEditor
                         TokenEntry.CommitChanges()
                         SoftTokenOld.CommitChanges()
                         uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
-                        uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart
+                        uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
 
                         SaveUSN = (uSN * (2 ^ 32)) + uSNLow
                         LastSaveUSN = SaveUSN
@@ -894,13 +894,13 @@ Public Class ADSIEditor
                             TokenEntry.CommitChanges()
                             SoftTokenOld.CommitChanges()
                             uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
-                            uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart
+                            uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
 
                             SaveUSN = (uSN * (2 ^ 32)) + uSNLow
                             LastSaveUSN = SaveUSN
                         Else
                             uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
-                            uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart
+                            uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
 
                             SaveUSN = (uSN * (2 ^ 32)) + uSNLow
                             LastSaveUSN = SaveUSN
