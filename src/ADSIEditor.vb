@@ -219,7 +219,7 @@ Public Class ADSIEditor
                 If Not PartAlreadyExistsAt = "" Then
                     PartAlreadyExistsAt = PartAlreadyExistsAt & "/" & PartitionPath & "," & Parent
                     deSub = Nothing
-                    If Not Trim(ADPassword) = "" And Not Trim(ADPassword) = "" Then
+                    If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
                         deSub = New DirectoryEntry(PartAlreadyExistsAt, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure _
                                                    Or SDirectoryServices.AuthenticationTypes.Delegation)
                     Else
@@ -269,7 +269,7 @@ Public Class ADSIEditor
             End If
             If Not PartitionExist Then
                 Err.Clear()
-                If Not Trim(ADPassword) = "" And Not Trim(ADPassword) = "" Then
+                If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
                     deDC = New DirectoryEntry( _
                                 DCADsPath, _
                                 ADUsername, _
@@ -301,7 +301,7 @@ Public Class ADSIEditor
                 deDC.Close()
 
                 If Not PartAlreadyExistsAt = "" Then
-                    If Not Trim(ADPassword) = "" And Not Trim(ADPassword) = "" Then
+                    If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
                         deSub = New DirectoryEntry(PartAlreadyExistsAt, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure _
                                                    Or SDirectoryServices.AuthenticationTypes.Delegation)
                     Else
