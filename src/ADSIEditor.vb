@@ -706,6 +706,7 @@ Public Class ADSIEditor
                     If ErrDescription = "" And Not Err.Number = 0 Then
                         ErrDescription = Err.Description()
                     End If
+                    TokenEntry.Close()
                     Err.Clear()
                     TokenEntry = New DirectoryEntry(SoftTokenADSPath)
                     SoftTokenName = TokenEntry.Name
@@ -737,6 +738,7 @@ Public Class ADSIEditor
                     End If
                 End If
             End If
+            TokenEntry.Close()
             Err.Clear()
             Return LoadedBytes
         End Get
