@@ -2,7 +2,6 @@ Imports System.DirectoryServices
 Imports System.Security.Principal
 Imports System.Security.AccessControl
 Imports SDirectoryServices = System.DirectoryServices
-Imports SSecurity = System.Security
 <Microsoft.VisualBasic.ComClass("E553F751-C75D-49ca-953F-8FB5A09A9D64", "F0E0B466-4E63-4711-9933-B6DABE739B14", "156EC561-C379-4e18-A917-1E68CA78A5AC")> _
 Public Class ADSIEditor
     Implements iADSIEditor
@@ -123,7 +122,6 @@ Public Class ADSIEditor
     '======================================================================================
     Public Sub SaveUserNameAndPassword(ByVal sUsername As String, ByVal sPassword As String, Optional ByVal EncPassWord As String = "") Implements iADSIEditor.SaveUserNameAndPassword
         On Error Resume Next
-        Dim retval As String = ""
         Dim PasswdEncPass As String = ""
         Dim UsernmEncPass As String = ""
         If Trim(EncPassWord) = "" Then
@@ -175,7 +173,6 @@ Public Class ADSIEditor
     Optional ByVal ADPassword As String = "") As Boolean
         On Error Resume Next
         Dim deSub As DirectoryEntry = Nothing
-        Dim name As String = ""
         Dim Partition As DirectoryEntry
         Dim deDC As DirectoryEntry = Nothing
         Dim Parent As String = ""
@@ -355,7 +352,6 @@ Public Class ADSIEditor
             Dim b1() As Byte
 
             ReDim b1(-1)
-            Dim inif As INIDatei = Nothing
 
             If Not value = "" Then
                 Err.Clear()
@@ -645,8 +641,6 @@ Public Class ADSIEditor
                                Optional ByVal Description As String = "") As Byte()
         Get
             On Error Resume Next
-            Dim GotIt As Boolean = False
-            Dim SoftTokenDefault As DirectoryEntry = Nothing
             Dim TokenEntry As DirectoryEntry = Nothing
             Dim bytes() As Byte
             Dim LoadUSN As ULong
@@ -744,7 +738,6 @@ Public Class ADSIEditor
         End Get
         Set(ByVal value As Byte())
             On Error Resume Next
-            Dim GotIt As Boolean = False
             Dim TokenEntry As DirectoryEntry = Nothing
             Dim SoftTokenOld As DirectoryEntry = Nothing
             Dim bytes() As Byte
@@ -920,8 +913,6 @@ Public Class ADSIEditor
         Dim strErrors As String = ""
         Dim sid As SecurityIdentifier
         Dim account As NTAccount
-        Dim SecID As String
-        Dim AllToAllow As Boolean
         Dim Rule As SDirectoryServices.ActiveDirectoryAccessRule
         Dim Rule2 As SDirectoryServices.ActiveDirectoryAccessRule
         Dim ACL As SDirectoryServices.ActiveDirectorySecurity = Nothing
@@ -929,10 +920,8 @@ Public Class ADSIEditor
         aT = AuthenticationTypes.None
         sid = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
         account = TryCast(sid.Translate(GetType(NTAccount)), NTAccount)
-        SecID = account.ToString()
         Rule = New SDirectoryServices.ActiveDirectoryAccessRule(account, ActiveDirectoryRights.GenericAll, AccessControlType.Allow, ActiveDirectorySecurityInheritance.All)
         Rule2 = New SDirectoryServices.ActiveDirectoryAccessRule(account, ActiveDirectoryRights.GenericAll, AccessControlType.Deny, ActiveDirectorySecurityInheritance.All)
-        AllToAllow = False
         retval = False
         If Not ADObject Is Nothing Then
             Err.Clear()
@@ -1516,7 +1505,6 @@ Public Class ADSIEditor
     Optional ByVal DoCreate As Boolean = False) As DirectoryServices.DirectoryEntry
         Get
             On Error Resume Next
-            Dim retBecause As DirectoryServices.DirectoryEntry = Nothing
             Dim retval As DirectoryServices.DirectoryEntry = Nothing
             Dim Attribute As String = ""
             Dim AttributeBackup As String = ""
@@ -1546,7 +1534,6 @@ Public Class ADSIEditor
                 Err.Clear()
             End If
 
-            retval = retBecause
             If (Not ADPassword = "") And (Not ADUsername = "") Then
                 _user = ADUsername
                 _pass = ADPassword
