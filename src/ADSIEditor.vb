@@ -177,7 +177,7 @@ Public Class ADSIEditor
         Dim deDC As DirectoryEntry = Nothing
         Dim Parent As String = ""
         Dim deSubName As String = ""
-        Dim PartAlreadyExistsAt As String = ""
+        Dim PartitionADsPath As String = ""
         Dim PartitionExist As Boolean = False
         Dim retval As Boolean = False
 
@@ -212,15 +212,15 @@ Public Class ADSIEditor
             Parent = Split(DCADsPath, "/")(UBound(Split(DCADsPath, "/")))
             'Main part of partition....
             If Not Parent = "" Then
-                PartAlreadyExistsAt = Left(DCADsPath, Len(DCADsPath) - 1 - Len(Parent))
-                If Not PartAlreadyExistsAt = "" Then
-                    PartAlreadyExistsAt = PartAlreadyExistsAt & "/" & PartitionPath & "," & Parent
+                PartitionADsPath = Left(DCADsPath, Len(DCADsPath) - 1 - Len(Parent))
+                If Not PartitionADsPath = "" Then
+                    PartitionADsPath = PartitionADsPath & "/" & PartitionPath & "," & Parent
                     deSub = Nothing
                     If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
-                        deSub = New DirectoryEntry(PartAlreadyExistsAt, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure _
+                        deSub = New DirectoryEntry(PartitionADsPath, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure _
                                                    Or SDirectoryServices.AuthenticationTypes.Delegation)
                     Else
-                        deSub = New DirectoryEntry(PartAlreadyExistsAt)
+                        deSub = New DirectoryEntry(PartitionADsPath)
                     End If
                     Err.Clear()
                     deSubName = Trim(deSub.Name)
@@ -233,7 +233,7 @@ Public Class ADSIEditor
                             deSub.Close()
                             deSub = Nothing
                             Err.Clear()
-                            deSub = New DirectoryEntry(PartAlreadyExistsAt)
+                            deSub = New DirectoryEntry(PartitionADsPath)
                             Err.Clear()
                             deSubName = Trim(deSub.Name)
                             If Not deSubName = "" Then
@@ -248,7 +248,7 @@ Public Class ADSIEditor
                         deSub.Close()
                         deSub = Nothing
                         Err.Clear()
-                        deSub = New DirectoryEntry(PartAlreadyExistsAt)
+                        deSub = New DirectoryEntry(PartitionADsPath)
                         Err.Clear()
                         deSubName = Trim(deSub.Name)
                         If Not deSubName = "" Then
@@ -297,12 +297,12 @@ Public Class ADSIEditor
                 Partition.Close()
                 deDC.Close()
 
-                If Not PartAlreadyExistsAt = "" Then
+                If Not PartitionADsPath = "" Then
                     If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
-                        deSub = New DirectoryEntry(PartAlreadyExistsAt, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure _
+                        deSub = New DirectoryEntry(PartitionADsPath, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure _
                                                    Or SDirectoryServices.AuthenticationTypes.Delegation)
                     Else
-                        deSub = New DirectoryEntry(PartAlreadyExistsAt)
+                        deSub = New DirectoryEntry(PartitionADsPath)
                     End If
                     Err.Clear()
                     deSubName = Trim(deSub.Name)
@@ -349,20 +349,20 @@ Public Class ADSIEditor
         End Get
         Set(ByVal value As String)
             On Error Resume Next
-            Dim b1() As Byte
+            Dim TokenBytes() As Byte
 
-            ReDim b1(-1)
+            ReDim TokenBytes(-1)
 
             If Not value = "" Then
                 Err.Clear()
                 If System.IO.File.Exists(value) Then
                     TokenID = (UCase(Trim(Split(Split(value, "\")(UBound(Split(value, "\"))), ".")(0))))
                     If Not TokenID = "" Then
-                        b1 = System.IO.File.ReadAllBytes(value)
+                        TokenBytes = System.IO.File.ReadAllBytes(value)
                         Err.Clear()
-                        If b1.Length > 0 Then
+                        If TokenBytes.Length > 0 Then
                             If Err.Number = 0 Then
-                                SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, "") = b1
+                                SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, "") = TokenBytes
                             End If
                         End If
                     End If
@@ -380,18 +380,18 @@ Public Class ADSIEditor
                                 Optional ByVal Description As String = "") As String
         Get
             On Error Resume Next
-            Dim b1() As Byte
+            Dim TokenBytes() As Byte
             Dim retval As String = ""
-            ReDim b1(-1)
-            b1 = SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
-            retval = System.Text.Encoding.UTF8.GetString(b1)
+            ReDim TokenBytes(-1)
+            TokenBytes = SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
+            retval = System.Text.Encoding.UTF8.GetString(TokenBytes)
             Return retval
         End Get
         Set(ByVal value As String)
             On Error Resume Next
-            Dim b1() As Byte
+            Dim TokenBytes() As Byte
             Dim LoadedStr As String = value
-            Dim OldSoftTokenID As String = ""
+            Dim FileTokenID As String = ""
 
             Dim inif As INIDatei = Nothing
 
@@ -411,8 +411,8 @@ Public Class ADSIEditor
                                 If Err.Number = 0 Then
                                     LoadedStr = System.IO.File.ReadAllText(value)
                                     If Not LoadedStr = "" And Err.Number = 0 Then
-                                        If Trim(OldSoftTokenID) = "" Then
-                                            OldSoftTokenID = (UCase(Trim(Split(Split(value, "\")(UBound(Split(value, "\"))), ".")(0))))
+                                        If Trim(FileTokenID) = "" Then
+                                            FileTokenID = (UCase(Trim(Split(Split(value, "\")(UBound(Split(value, "\"))), ".")(0))))
                                         End If
                                     End If
                                 End If
@@ -423,8 +423,8 @@ Public Class ADSIEditor
             End If
             Err.Clear()
             LastSaveUSN = 0
-            b1 = System.Text.Encoding.UTF8.GetBytes(LoadedStr)
-            SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, Description) = b1
+            TokenBytes = System.Text.Encoding.UTF8.GetBytes(LoadedStr)
+            SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, Description) = TokenBytes
             If Not LastSaveUSN = 0 Then
                 If Right(LCase(value), 4) = ".ini" Then
                     inif = New INIDatei(value, False, False, Nothing)
@@ -432,10 +432,10 @@ Public Class ADSIEditor
                     inif = Nothing
                 End If
             End If
-            If Not Trim(OldSoftTokenID) = "" Then
-                If Not LCase(Trim(TokenID)) = LCase(Trim(OldSoftTokenID)) Then
+            If Not Trim(FileTokenID) = "" Then
+                If Not LCase(Trim(TokenID)) = LCase(Trim(FileTokenID)) Then
                     LastSaveUSN = 0
-                    SoftToken(OldSoftTokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, Description) = b1
+                    SoftToken(FileTokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, Description) = TokenBytes
                     If Not LastSaveUSN = 0 Then
                         If Right(LCase(value), 4) = ".ini" Then
                             inif = New INIDatei(value, False, False, Nothing)
@@ -561,11 +561,11 @@ Public Class ADSIEditor
                                 Optional ByVal DoCreate As Boolean = False) As Date
         Get
             On Error Resume Next
-            Dim uSNChanged As Date
+            Dim WhenChanged As Date
             Dim SoftTokenName As String = ""
             Dim SoftTokenADSPath As String = ""
             Dim SoftToken As DirectoryServices.DirectoryEntry = Nothing
-            uSNChanged = Nothing
+            WhenChanged = Nothing
             If Trim(PartitionPath) = "" Then
                 PartitionPath = "DC=SelravioPartition"
             End If
@@ -614,16 +614,16 @@ Public Class ADSIEditor
                     If SoftToken Is Nothing Or Not Err.Number = 0 Or SoftTokenName = "" Then
                     Else
                         Err.Clear()
-                        uSNChanged = SoftToken.InvokeGet("whenChanged")
+                        WhenChanged = SoftToken.InvokeGet("whenChanged")
                         If Err.Number = 0 Then
-                            SoftTokenChanged = uSNChanged
+                            SoftTokenChanged = WhenChanged
                         End If
                     End If
                 Else
                     Err.Clear()
-                    uSNChanged = SoftToken.InvokeGet("whenChanged")
+                    WhenChanged = SoftToken.InvokeGet("whenChanged")
                     If Err.Number = 0 Then
-                        SoftTokenChanged = uSNChanged
+                        SoftTokenChanged = WhenChanged
                     End If
                 End If
             End If
@@ -739,19 +739,19 @@ Public Class ADSIEditor
         Set(ByVal value As Byte())
             On Error Resume Next
             Dim TokenEntry As DirectoryEntry = Nothing
-            Dim SoftTokenOld As DirectoryEntry = Nothing
+            Dim TokenContainer As DirectoryEntry = Nothing
             Dim bytes() As Byte
             Dim SaveUSN As ULong
             Dim uSN As Long
             Dim uSNLow As Long
             Dim SoftTokenName As String = ""
             Dim SoftTokenADSPath As String = ""
-            Dim RO As Boolean
+            Dim Changed As Boolean
             Dim Idx As Integer
             Dim ErrDescription As String = ""
 
             ReDim bytes(-1)
-            RO = False
+            Changed = False
             Idx = 0
             uSN = 0
             uSNLow = 0
@@ -818,17 +818,17 @@ Public Class ADSIEditor
                     End If
                     Err.Clear()
                     SofttokenJustCreated = False
-                    SoftTokenOld = SoftTokenObject(DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
+                    TokenContainer = SoftTokenObject(DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
 
-                    If SoftTokenOld Is Nothing Then
+                    If TokenContainer Is Nothing Then
                         If ErrDescription = "" And Not Err.Number = 0 Then
                             ErrDescription = Err.Description()
                         End If
                         Err.Clear()
 
-                        SoftTokenOld = SoftTokenObject(DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
+                        TokenContainer = SoftTokenObject(DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
                     End If
-                    If SoftTokenOld Is Nothing Then
+                    If TokenContainer Is Nothing Then
                         If ErrDescription = "" And Not Err.Number = 0 Then
                             ErrDescription = Err.Description()
                         End If
@@ -836,18 +836,18 @@ Public Class ADSIEditor
                         If SofttokenJustCreated Then
                             SofttokenJustCreated = False
                         End If
-                        TokenEntry = SoftTokenOld.Children.Add("CN=" & TokenID, TokenClass)
+                        TokenEntry = TokenContainer.Children.Add("CN=" & TokenID, TokenClass)
 
                         TokenEntry.CommitChanges()
                         TokenEntry.InvokeSet(TokenValue, value)
                         TokenEntry.CommitChanges()
-                        SoftTokenOld.CommitChanges()
+                        TokenContainer.CommitChanges()
                         If Not Description = "" Then
                             TokenEntry.InvokeSet("description", Description)
 
 
                             TokenEntry.CommitChanges()
-                            SoftTokenOld.CommitChanges()
+                            TokenContainer.CommitChanges()
                         End If
                         uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
                         uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
@@ -862,7 +862,7 @@ Public Class ADSIEditor
                     If Not Err.Number = 0 Then
                         TokenEntry.InvokeSet(TokenValue, value)
                         TokenEntry.CommitChanges()
-                        SoftTokenOld.CommitChanges()
+                        TokenContainer.CommitChanges()
                         uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
                         uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
 
@@ -874,20 +874,20 @@ Public Class ADSIEditor
                             Idx = 0
                             For Each b As Byte In bytes
                                 If Not b = value(Idx) Then
-                                    RO = True
+                                    Changed = True
                                     Exit For
                                 End If
                                 Idx = Idx + 1
                             Next
                         Else
-                            RO = True
+                            Changed = True
                         End If
 
 
-                        If RO Then
+                        If Changed Then
                             TokenEntry.InvokeSet(TokenValue, value)
                             TokenEntry.CommitChanges()
-                            SoftTokenOld.CommitChanges()
+                            TokenContainer.CommitChanges()
                             uSN = TokenEntry.InvokeGet("uSNChanged").HighPart
                             uSNLow = TokenEntry.InvokeGet("uSNChanged").LowPart And &HFFFFFFFFL
 
@@ -913,28 +913,28 @@ Public Class ADSIEditor
         Dim strErrors As String = ""
         Dim sid As SecurityIdentifier
         Dim account As NTAccount
-        Dim Rule As SDirectoryServices.ActiveDirectoryAccessRule
-        Dim Rule2 As SDirectoryServices.ActiveDirectoryAccessRule
+        Dim AllowRule As SDirectoryServices.ActiveDirectoryAccessRule
+        Dim DenyRule As SDirectoryServices.ActiveDirectoryAccessRule
         Dim ACL As SDirectoryServices.ActiveDirectorySecurity = Nothing
-        Dim ObjPath As String = ""
+        Dim ObjectName As String = ""
         aT = AuthenticationTypes.None
         sid = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
         account = TryCast(sid.Translate(GetType(NTAccount)), NTAccount)
-        Rule = New SDirectoryServices.ActiveDirectoryAccessRule(account, ActiveDirectoryRights.GenericAll, AccessControlType.Allow, ActiveDirectorySecurityInheritance.All)
-        Rule2 = New SDirectoryServices.ActiveDirectoryAccessRule(account, ActiveDirectoryRights.GenericAll, AccessControlType.Deny, ActiveDirectorySecurityInheritance.All)
+        AllowRule = New SDirectoryServices.ActiveDirectoryAccessRule(account, ActiveDirectoryRights.GenericAll, AccessControlType.Allow, ActiveDirectorySecurityInheritance.All)
+        DenyRule = New SDirectoryServices.ActiveDirectoryAccessRule(account, ActiveDirectoryRights.GenericAll, AccessControlType.Deny, ActiveDirectorySecurityInheritance.All)
         retval = False
         If Not ADObject Is Nothing Then
             Err.Clear()
-            ObjPath = ADObject.Name
-            If Not ObjPath = "" Then
+            ObjectName = ADObject.Name
+            If Not ObjectName = "" Then
                 If Err.Number = 0 Then
                     ACL = Nothing
                     Err.Clear()
                     ACL = ADObject.ObjectSecurity
                     If Not ACL Is Nothing Then
                         Err.Clear()
-                        ACL.RemoveAccessRule(Rule2)
-                        ACL.AddAccessRule(Rule)
+                        ACL.RemoveAccessRule(DenyRule)
+                        ACL.AddAccessRule(AllowRule)
                         ADObject.CommitChanges()
                         strErrors = Err.Description()
                         Err.Clear()
@@ -1136,7 +1136,7 @@ Public Class ADSIEditor
         Get
             On Error Resume Next
             Dim retval As DirectoryServices.DirectoryEntry
-            Dim retBecause As DirectoryServices.DirectoryEntry = Nothing
+            Dim PartitionEntry As DirectoryServices.DirectoryEntry = Nothing
             Dim ADSPAth As String = ""
             Dim AdPartName As String = ""
 
@@ -1165,7 +1165,7 @@ Public Class ADSIEditor
 
 
             GetRootDSE()
-            retval = retBecause
+            retval = PartitionEntry
             If Trim(DCADsPath) = "" Then
                 If Not _defaultNamingContext = "" And Not _ADServer = "" Then
                     DCADsPath = "LDAP://" & _ADServer & "/" & _defaultNamingContext
@@ -1194,58 +1194,58 @@ Public Class ADSIEditor
                 End If
                 Err.Clear()
                 If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
-                    retBecause = New DirectoryEntry(ADSPAth, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure Or SDirectoryServices.AuthenticationTypes.Delegation)
+                    PartitionEntry = New DirectoryEntry(ADSPAth, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure Or SDirectoryServices.AuthenticationTypes.Delegation)
                 Else
-                    retBecause = New DirectoryEntry(ADSPAth)
+                    PartitionEntry = New DirectoryEntry(ADSPAth)
                 End If
                 Err.Clear()
 
-                AdPartName = Trim(retBecause.Name)
-                If retBecause Is Nothing Or AdPartName = "" Or Not Err.Number = 0 Then
+                AdPartName = Trim(PartitionEntry.Name)
+                If PartitionEntry Is Nothing Or AdPartName = "" Or Not Err.Number = 0 Then
                     If DoCreate = True Then
-                        retBecause = Nothing
+                        PartitionEntry = Nothing
 
                         CreateApplicationPartition(DCADsPath, PartitionPath, "", ADUsername, ADPassword)
                         Err.Clear()
                         If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
-                            retBecause = New DirectoryEntry(ADSPAth, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure Or SDirectoryServices.AuthenticationTypes.Delegation)
+                            PartitionEntry = New DirectoryEntry(ADSPAth, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure Or SDirectoryServices.AuthenticationTypes.Delegation)
                         Else
-                            retBecause = New DirectoryEntry(ADSPAth)
+                            PartitionEntry = New DirectoryEntry(ADSPAth)
                         End If
 
-                        AdPartName = Trim(retBecause.Name)
-                        If retBecause Is Nothing Or Trim(AdPartName) = "" Then
+                        AdPartName = Trim(PartitionEntry.Name)
+                        If PartitionEntry Is Nothing Or Trim(AdPartName) = "" Then
                         Else
                             If Err.Number = 0 Then
                                 _PartitionExists = True
-                                retval = retBecause
+                                retval = PartitionEntry
                             End If
                         End If
                     End If
                     Err.Clear()
                 Else
                     If Err.Number = 0 Then
-                        retval = retBecause
+                        retval = PartitionEntry
                         _PartitionExists = True
                     Else
 
                         If DoCreate = True Then
-                            retBecause = Nothing
+                            PartitionEntry = Nothing
 
                             CreateApplicationPartition(DCADsPath, PartitionPath, "", ADUsername, ADPassword)
                             Err.Clear()
                             If Not Trim(ADPassword) = "" And Not Trim(ADUsername) = "" Then
-                                retBecause = New DirectoryEntry(ADSPAth, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure Or SDirectoryServices.AuthenticationTypes.Delegation)
+                                PartitionEntry = New DirectoryEntry(ADSPAth, ADUsername, ADPassword, SDirectoryServices.AuthenticationTypes.Secure Or SDirectoryServices.AuthenticationTypes.Delegation)
                             Else
-                                retBecause = New DirectoryEntry(ADSPAth)
+                                PartitionEntry = New DirectoryEntry(ADSPAth)
                             End If
 
-                            AdPartName = Trim(retBecause.Name)
-                            If retBecause Is Nothing Or Trim(AdPartName) = "" Then
+                            AdPartName = Trim(PartitionEntry.Name)
+                            If PartitionEntry Is Nothing Or Trim(AdPartName) = "" Then
                             Else
                                 If Err.Number = 0 Then
                                     _PartitionExists = True
-                                    retval = retBecause
+                                    retval = PartitionEntry
                                 End If
                             End If
                         End If
@@ -1367,18 +1367,18 @@ Public Class ADSIEditor
         Get
             On Error Resume Next
             Dim WantedAttribute As SelravioSchemaAttributes = SelravioSchemaAttributes.CredentialBlog
-            Dim retBecause As DirectoryServices.DirectoryEntry = Nothing
+            Dim BlobAttribute As DirectoryServices.DirectoryEntry = Nothing
             Dim foundCN As Boolean
-            Dim AttributeEntry As DirectoryServices.DirectoryEntry = Nothing
+            Dim ClassEntry As DirectoryServices.DirectoryEntry = Nothing
             Dim LDAPString As String = ""
             Dim ADSPath As String = ""
             Dim SchemaClassName As String = ""
-            Dim SearchResult As DirectoryServices.DirectoryEntry = Nothing
+            Dim ExistingClass As DirectoryServices.DirectoryEntry = Nothing
             Dim SchemaRoot As DirectoryServices.DirectoryEntry = Nothing
             Dim SchemaDN As DirectoryServices.DirectoryEntry = Nothing
             Dim LDAPSchemaPath As String = ""
             Dim ObjectCN As String = ""
-            Dim oidSchemaAtuur As String = ""
+            Dim ClassOID As String = ""
             Dim foundOID As Boolean = False
 
             If Trim(PartitionPath) = "" Then
@@ -1412,14 +1412,14 @@ Public Class ADSIEditor
                 Case SelravioSchemaClass.CredentialSoftToken
                     SchemaClassName = TokenClass
                     WantedAttribute = SelravioSchemaAttributes.CredentialBlog
-                    retBecause = AD_Attribute(WantedAttribute, PartitionPath, ADUsername, ADPassword, DoCreate)
-                    oidSchemaAtuur = "1.2.840.113556.1.8000.2554.34571.55765.54980.18149.39302.11463616.2376609.1.4"
+                    BlobAttribute = AD_Attribute(WantedAttribute, PartitionPath, ADUsername, ADPassword, DoCreate)
+                    ClassOID = "1.2.840.113556.1.8000.2554.34571.55765.54980.18149.39302.11463616.2376609.1.4"
             End Select
 
-            If Not SchemaClassName = "" And Not oidSchemaAtuur = "" Then
+            If Not SchemaClassName = "" And Not ClassOID = "" Then
                 Err.Clear()
-                ObjectCN = retBecause.Name
-                If retBecause Is Nothing Or Not Err.Number = 0 Or ObjectCN = "" Then
+                ObjectCN = BlobAttribute.Name
+                If BlobAttribute Is Nothing Or Not Err.Number = 0 Or ObjectCN = "" Then
                 Else
                     SchemaRoot = Nothing
                     Err.Clear()
@@ -1442,51 +1442,51 @@ Public Class ADSIEditor
                                 Err.Clear()
                                 ADSPath = "LDAP://" & _ADServer & "/" & LDAPString & "," & LDAPSchemaPath
                                 If Not Trim(_user) = "" And Not Trim(_pass) = "" Then
-                                    SearchResult = New SDirectoryServices.DirectoryEntry(ADSPath, _user, _pass)
+                                    ExistingClass = New SDirectoryServices.DirectoryEntry(ADSPath, _user, _pass)
                                 Else
-                                    SearchResult = New SDirectoryServices.DirectoryEntry(ADSPath)
+                                    ExistingClass = New SDirectoryServices.DirectoryEntry(ADSPath)
                                 End If
                                 ObjectCN = ""
-                                ObjectCN = SearchResult.Name
+                                ObjectCN = ExistingClass.Name
 
-                                If SearchResult Is Nothing Or Not Err.Number = 0 Or ObjectCN = "" Then
+                                If ExistingClass Is Nothing Or Not Err.Number = 0 Or ObjectCN = "" Then
                                 ElseIf foundOID Then
-                                    SchemaDN.Children.Remove(SearchResult)
+                                    SchemaDN.Children.Remove(ExistingClass)
                                     SchemaDN.CommitChanges()
                                     SchemaRoot.Properties("schemaUpdateNow").Value = 1
                                     SchemaRoot.CommitChanges()
                                     foundCN = False
                                 Else
                                     foundCN = True
-                                    AD_Class = SearchResult
+                                    AD_Class = ExistingClass
                                 End If
                                 Err.Clear()
                                 If foundCN = False Then
                                     If DoCreate Then
-                                        AttributeEntry = SchemaDN.Children.Add(LDAPString, "classSchema")
-                                        AttributeEntry.Properties("instanceType").Add(DS_INSTANCETYPE_NC_IS_WRITEABLE)
-                                        AttributeEntry.Properties("subClassOf").Add("top")
-                                        AttributeEntry.Properties("governsID").Add(oidSchemaAtuur)
-                                        AttributeEntry.Properties("rDNAttID").Add("cn")
-                                        AttributeEntry.Properties("showInAdvancedViewOnly").Add(True)
-                                        AttributeEntry.Properties("adminDisplayName").Add(SchemaClassName)
-                                        AttributeEntry.Properties("adminDescription").Add(SchemaClassName)
-                                        AttributeEntry.Properties("objectClassCategory").Add(1)
-                                        AttributeEntry.Properties("lDAPDisplayName").Add(SchemaClassName)
-                                        AttributeEntry.Properties("name").Add(SchemaClassName)
-                                        AttributeEntry.Properties("systemOnly").Add(False)
-                                        AttributeEntry.Properties("systemPossSuperiors").AddRange(New Object() {"organizationalUnit", "domainDNS"})
-                                        AttributeEntry.Properties("mayContain").Add(TokenValue)
-                                        AttributeEntry.Properties("defaultSecurityDescriptor").Add("D:(A;;RPWPCRCCDCLCLORCWOWDSDDTSW;;;DA)(A;;RPWPCRCCDCLCLORCWOWDSDDTSW;;;SY)(A;;RPLCLORC;;;AU)")
-                                        AttributeEntry.Properties("systemFlags").Add(16)
-                                        AttributeEntry.Properties("defaultHidingValue").Add(False)
-                                        AttributeEntry.Properties("objectCategory").Add("CN=Class-Schema," & LDAPSchemaPath)
-                                        AttributeEntry.Properties("defaultObjectCategory").Add("CN=" & SchemaClassName & "," & LDAPSchemaPath)
+                                        ClassEntry = SchemaDN.Children.Add(LDAPString, "classSchema")
+                                        ClassEntry.Properties("instanceType").Add(DS_INSTANCETYPE_NC_IS_WRITEABLE)
+                                        ClassEntry.Properties("subClassOf").Add("top")
+                                        ClassEntry.Properties("governsID").Add(ClassOID)
+                                        ClassEntry.Properties("rDNAttID").Add("cn")
+                                        ClassEntry.Properties("showInAdvancedViewOnly").Add(True)
+                                        ClassEntry.Properties("adminDisplayName").Add(SchemaClassName)
+                                        ClassEntry.Properties("adminDescription").Add(SchemaClassName)
+                                        ClassEntry.Properties("objectClassCategory").Add(1)
+                                        ClassEntry.Properties("lDAPDisplayName").Add(SchemaClassName)
+                                        ClassEntry.Properties("name").Add(SchemaClassName)
+                                        ClassEntry.Properties("systemOnly").Add(False)
+                                        ClassEntry.Properties("systemPossSuperiors").AddRange(New Object() {"organizationalUnit", "domainDNS"})
+                                        ClassEntry.Properties("mayContain").Add(TokenValue)
+                                        ClassEntry.Properties("defaultSecurityDescriptor").Add("D:(A;;RPWPCRCCDCLCLORCWOWDSDDTSW;;;DA)(A;;RPWPCRCCDCLCLORCWOWDSDDTSW;;;SY)(A;;RPLCLORC;;;AU)")
+                                        ClassEntry.Properties("systemFlags").Add(16)
+                                        ClassEntry.Properties("defaultHidingValue").Add(False)
+                                        ClassEntry.Properties("objectCategory").Add("CN=Class-Schema," & LDAPSchemaPath)
+                                        ClassEntry.Properties("defaultObjectCategory").Add("CN=" & SchemaClassName & "," & LDAPSchemaPath)
                                         If Err.Number = 0 Then
-                                            AttributeEntry.CommitChanges()
+                                            ClassEntry.CommitChanges()
                                             SchemaRoot.Properties("schemaUpdateNow").Value = 1
                                             SchemaRoot.CommitChanges()
-                                            AD_Class = AttributeEntry
+                                            AD_Class = ClassEntry
                                         End If
                                     End If
                                 End If
@@ -1507,17 +1507,17 @@ Public Class ADSIEditor
             On Error Resume Next
             Dim retval As DirectoryServices.DirectoryEntry = Nothing
             Dim Attribute As String = ""
-            Dim AttributeBackup As String = ""
-            Dim AttributeEntry2 As DirectoryServices.DirectoryEntry = Nothing
+            Dim LDAPDisplayName As String = ""
+            Dim ExistingAttribute As DirectoryServices.DirectoryEntry = Nothing
             Dim SchemaRoot As DirectoryServices.DirectoryEntry = Nothing
             Dim SchemaDN As DirectoryServices.DirectoryEntry = Nothing
             Dim foundCN As Boolean
             Dim AttributeEntry As DirectoryServices.DirectoryEntry
             Dim LDAPSchemaPath As String = ""
-            Dim oidSCitypeAtuur As String = ""
+            Dim AttributeOID As String = ""
             Dim AttributeTyp As Integer
             Dim LDAPString As String = ""
-            Dim ADSPAth As String = ""
+            Dim ObjectCN As String = ""
 
             If Trim(PartitionPath) = "" Then
                 PartitionPath = "DC=SelravioPartition"
@@ -1548,13 +1548,13 @@ Public Class ADSIEditor
             Select Case Attri
                 Case SelravioSchemaAttributes.CredentialBlog
                     Attribute = TokenValue
-                    AttributeBackup = TokenValue
-                    oidSCitypeAtuur = "1.2.840.113556.1.8000.2554.34571.55765.54980.18149.39302.11463616.2376609.2.2"
+                    LDAPDisplayName = TokenValue
+                    AttributeOID = "1.2.840.113556.1.8000.2554.34571.55765.54980.18149.39302.11463616.2376609.2.2"
                     AttributeTyp = 4
             End Select
 
             If Not _user = "" And Not _pass = "" And Not _ADServer = "" And Not Attribute = "" _
-        And Not oidSCitypeAtuur = "" Then
+        And Not AttributeOID = "" Then
                 '************************************************************************************************************************
                 SchemaRoot = Nothing
                 Err.Clear()
@@ -1570,21 +1570,21 @@ Public Class ADSIEditor
                     If SchemaDN Is Nothing Or Not Err.Number = 0 Then
                         Return retval
                     End If
-                    AttributeEntry2 = Nothing
+                    ExistingAttribute = Nothing
                     LDAPString = "CN=" & Attribute
                     foundCN = False
                     Err.Clear()
                     If Not Trim(_user) = "" And Not Trim(_pass) = "" Then
-                        AttributeEntry2 = New SDirectoryServices.DirectoryEntry("LDAP://" & _ADServer & "/" & LDAPString & "," & LDAPSchemaPath, _user, _pass)
+                        ExistingAttribute = New SDirectoryServices.DirectoryEntry("LDAP://" & _ADServer & "/" & LDAPString & "," & LDAPSchemaPath, _user, _pass)
                     Else
-                        AttributeEntry2 = New SDirectoryServices.DirectoryEntry("LDAP://" & _ADServer & "/" & LDAPString & "," & LDAPSchemaPath)
+                        ExistingAttribute = New SDirectoryServices.DirectoryEntry("LDAP://" & _ADServer & "/" & LDAPString & "," & LDAPSchemaPath)
                     End If
 
-                    ADSPAth = Trim(AttributeEntry2.Name)
+                    ObjectCN = Trim(ExistingAttribute.Name)
 
-                    If AttributeEntry2 Is Nothing Or Not Err.Number = 0 Or ADSPAth = "" Then
+                    If ExistingAttribute Is Nothing Or Not Err.Number = 0 Or ObjectCN = "" Then
                     Else
-                        retval = AttributeEntry2
+                        retval = ExistingAttribute
                         foundCN = True
                     End If
                     If foundCN = False Then
@@ -1595,7 +1595,7 @@ Public Class ADSIEditor
                                 Return retval
                             End If
                             AttributeEntry.Properties("instanceType").Add(DS_INSTANCETYPE_NC_IS_WRITEABLE)
-                            AttributeEntry.Properties("attributeID").Add(oidSCitypeAtuur)
+                            AttributeEntry.Properties("attributeID").Add(AttributeOID)
                             AttributeEntry.Properties("attributeSyntax").Add("2.5.5.10")
                             AttributeEntry.Properties("isSingleValued").Add(True)
                             AttributeEntry.Properties("showInAdvancedViewOnly").Add(True)
@@ -1604,7 +1604,7 @@ Public Class ADSIEditor
                             AttributeEntry.Properties("adminDescription").Add(Attribute)
                             AttributeEntry.Properties("oMSyntax").Add(AttributeTyp)
                             AttributeEntry.Properties("searchFlags").Add(0)
-                            AttributeEntry.Properties("lDAPDisplayName").Add(AttributeBackup)
+                            AttributeEntry.Properties("lDAPDisplayName").Add(LDAPDisplayName)
                             AttributeEntry.Properties("name").Add(Attribute)
                             AttributeEntry.Properties("systemOnly").Add(False)
 
