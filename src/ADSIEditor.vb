@@ -428,7 +428,7 @@ Public Class ADSIEditor
             If Not LastSaveUSN = 0 Then
                 If Right(LCase(value), 4) = ".ini" Then
                     inif = New INIDatei(value, False, False, Nothing)
-                    inif.WertSchreiben("Generic", "uSNChanged", Convert.ToUInt64(LastSaveUSN))
+                    inif.WertSchreiben("Generic", "uSNChanged", LastSaveUSN)
                     inif = Nothing
                 End If
             End If
@@ -439,7 +439,7 @@ Public Class ADSIEditor
                     If Not LastSaveUSN = 0 Then
                         If Right(LCase(value), 4) = ".ini" Then
                             inif = New INIDatei(value, False, False, Nothing)
-                            inif.WertSchreiben("Generic", "uSNChanged", Convert.ToUInt64(LastSaveUSN))
+                            inif.WertSchreiben("Generic", "uSNChanged", LastSaveUSN)
                             inif = Nothing
                         End If
                     End If
@@ -460,9 +460,7 @@ Public Class ADSIEditor
     Optional ByVal ADPassword As String = "", _
     Optional ByVal DoCreate As Boolean = False) As String
         Get
-            Dim uSN As String = SoftToken_uSN_Changed(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
-
-            Return uSN
+            Return SoftToken_uSN_Changed(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
         End Get
     End Property
     Public ReadOnly Property SoftToken_uSN_Changed(ByVal TokenID As String, _
@@ -1413,7 +1411,7 @@ Public Class ADSIEditor
                     SchemaClassName = TokenClass
                     WantedAttribute = SelravioSchemaAttributes.CredentialBlog
                     BlobAttribute = AD_Attribute(WantedAttribute, PartitionPath, ADUsername, ADPassword, DoCreate)
-                    ClassOID = "1.2.840.113556.1.8000.2554.34571.55765.54980.18149.39302.11463616.2376609.1.4"
+                    ClassOID = Selravio_OID & ".1.4"
             End Select
 
             If Not SchemaClassName = "" And Not ClassOID = "" Then
@@ -1549,7 +1547,7 @@ Public Class ADSIEditor
                 Case SelravioSchemaAttributes.CredentialBlog
                     Attribute = TokenValue
                     LDAPDisplayName = TokenValue
-                    AttributeOID = "1.2.840.113556.1.8000.2554.34571.55765.54980.18149.39302.11463616.2376609.2.2"
+                    AttributeOID = Selravio_OID & ".2.2"
                     AttributeTyp = 4
             End Select
 
