@@ -113,10 +113,10 @@ Public Class ADSIEditor
                                         Optional ByRef isExpired As Boolean = Nothing, _
                                         Optional ByRef InvalidSignature As Boolean = Nothing) As Boolean Implements iADSIEditor.IsCertificateRevoked
         On Error Resume Next
-        Dim b As Boolean
-        b = PlainHelper.IsCertificateRevoked(CertBytes, TestEndCertOnly, IsRevoked, StatusUnknown, isExpired, InvalidSignature)
+        Dim retval As Boolean
+        retval = PlainHelper.IsCertificateRevoked(CertBytes, TestEndCertOnly, IsRevoked, StatusUnknown, isExpired, InvalidSignature)
         Err.Clear()
-        Return b
+        Return retval
     End Function
     '======================================================================================
     '======================================================================================
