@@ -4,7 +4,7 @@ Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports System.Text
 Imports Xunit
-'Jobs 3 to 11 on a fresh stand-in store, with an account saved and the RootDSE not yet read.
+'The partition, token and schema members on a fresh stand-in store, with an account saved and the RootDSE not yet read.
 Public Class DirectoryTests
     Inherits Fresh
     Private Const Partition As String = "LDAP://localhost/DC=SelravioPartition,DC=example,DC=test"
